@@ -59,6 +59,7 @@ Public Class Graph
 	Public Shared Async Sub LoadGraphClient()
 		SharedSubs.WriteToLogFile("try to Load Graph Client")
 		Try
+			Await GraphBuilderAsync()
 		Catch ex As System.Exception
 			SharedSubs.WriteToLogFile(ex.Message)
 		End Try
