@@ -212,12 +212,6 @@ Public Class Graph
 							Else
 								FullAttachmentFileName = Globals.eMailAttachmentPath & "TMP\" & UniqueGUID.myGUID() & RemoveUnwantedChar(CurrentAttachment.Name)
 								My.Computer.FileSystem.CreateDirectory(Globals.eMailAttachmentPath & "TMP")
-								If FullAttachmentFileName.Contains(UCase(".TIF")) Then
-									SharedSubs.WriteToLogFile("Try to convert TIF to PDF")
-									FullAttachmentFileName = TIF2PDF.TIFstartTIF2PDF(FullAttachmentFileName)
-								End If
-								'Create a list with all filename that were moved. So they can be merged
-								attachmentFiles.Add(FullAttachmentFileName)
 							End If
 
 							Globals.SuccessMail = "1"
@@ -225,6 +219,14 @@ Public Class Graph
 							' Only FileAttachment carries ContentBytes. Any other attachment type
 							' fails this cast, and the outer handler then ends the whole run.
 							System.IO.File.WriteAllBytes(FullAttachmentFileName, DirectCast(CurrentAttachment, Microsoft.Graph.FileAttachment).ContentBytes) ' Download Attachment
+							If Globals.DownloadOption <> "Attachments only" Then
+								If UCase(FullAttachmentFileName).Contains(".TIF") Then
+									SharedSubs.WriteToLogFile("Try to convert TIF to PDF")
+									FullAttachmentFileName = TIF2PDF.TIFstartTIF2PDF(FullAttachmentFileName)
+								End If
+								'Create a list with all filename that were moved. So they can be merged
+								attachmentFiles.Add(FullAttachmentFileName)
+							End If
 							SharedSubs.CreateMailIndexFile(FullAttachmentFileName)
 							SharedSubs.WriteToLogFile("Add files to list of OK attachments")
 							attacmentFiles.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusOK))
