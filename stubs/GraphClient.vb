@@ -113,6 +113,14 @@ Namespace Microsoft.Graph
 			Dim file = Directory.GetFiles(userDir, Id & ".eml", SearchOption.AllDirectories).FirstOrDefault()
 			If file Is Nothing Then Throw New ServiceException("ErrorItemNotFound: " & Id)
 			If Part = "$value" Then Return New MemoryStream(System.IO.File.ReadAllBytes(file))
+			If Destination IsNot Nothing Then
+				Dim moved = Path.Combine(FolderDir(userDir, Destination), Path.GetFileName(file))
+				System.IO.File.Move(file, moved)
+				Return ToMessage(moved)
+			ElseIf method = HttpMethod.Delete Then
+				System.IO.File.Delete(file)
+				Return Nothing
+			End If
 			Dim mail = MimeMessage.Load(file)
 			If Part = "attachments" Then
 				Dim attachments As New AttachmentPage()
@@ -122,13 +130,6 @@ Namespace Microsoft.Graph
 					attachments.Add(New FileAttachment With {.Name = attachment.FileName, .ContentBytes = bytes.ToArray()})
 				Next
 				Return attachments
-			ElseIf Destination IsNot Nothing Then
-				Dim moved = Path.Combine(FolderDir(userDir, Destination), Path.GetFileName(file))
-				System.IO.File.Move(file, moved)
-				Return ToMessage(moved)
-			ElseIf method = HttpMethod.Delete Then
-				System.IO.File.Delete(file)
-				Return Nothing
 			End If
 			mail.Headers("Status") = If(update.IsRead, "RO", "O")
 			mail.WriteTo(file)
