@@ -40,7 +40,7 @@ Public Class TMPmove_merge
 			Dim document As New Document()
 			PdfWriter.GetInstance(document, output)
 			document.Open()
-			For Each line In {"From: " & Globals.OutgoingSMTPtoAddress, "To: " & Globals.MailtoAddress, "Sent: " & Globals.OutgoingSMTPsentdate, "Subject: " & Globals.OutgoingSMTPsubject, "",
+			For Each line In {"From: " & Globals.OutgoingSMTPtoAddress, "To: " & Globals.MailtoAddress, "Sent: " & Globals.OutgoingSMTPsentdate, "Subject: " & Globals.OutgoingSMTPsubject,
 				WebUtility.HtmlDecode(Regex.Replace(If(Globals.OutgoingSMTPbody, ""), "<[^>]*>", ""))}
 				document.Add(New Paragraph(line))
 			Next
