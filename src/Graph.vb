@@ -131,17 +131,13 @@ Public Class Graph
 						If CurrentMessage.IsRead = False Then
 						Else
 							SharedSubs.WriteToLogFile("Skip email, status is not: Unseen")
-							' Skipped messages still jump to MarkAsRead, so they are marked read
-							' and moved or deleted like processed ones.
-							GoTo MarkAsRead
+							Continue For
 						End If
 					ElseIf Globals.eMailfilter = "Seen" Then
 						If CurrentMessage.IsRead = True Then
 						Else
 							SharedSubs.WriteToLogFile("Skip email, status is not: Seen")
-							' As above, a message that fails the Seen filter still goes through
-							' mark, move or delete, and auto-reply.
-							GoTo MarkAsRead
+							Continue For
 						End If
 					End If
 

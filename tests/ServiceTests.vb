@@ -35,7 +35,7 @@ Public Class ServiceTests
 	End Sub
 
 	<Fact>
-	Public Sub CheckSavesAttachmentsAndBackupsSkipsReadMailAndMovesAll()
+	Public Sub CheckSavesAttachmentsAndBackupsAndMovesUnreadMail()
 		Settings("eMailfilter=Unseen", "BackUpeMailOnDisk=1", "SaveUnknownAttachment=1")
 		AddMail("first", False, "my file (1).pdf", "tool.exe")
 		AddMail("second", True, "old.pdf")
@@ -47,8 +47,8 @@ Public Class ServiceTests
 		Assert.Empty(Directory.GetFiles(Output & "import", "*old.pdf"))
 		Assert.Single(Directory.GetFiles(Output & "unknown/profile", "*tool.exe"))
 		Assert.Equal(2, Directory.GetFiles(Output & "backup/profile", "*.eml").Length)
-		Assert.Empty(Directory.GetFiles(Mailbox & "/Inbox"))
-		Assert.Equal(3, Directory.GetFiles(Mailbox & "/Done").Length)
+		Assert.Single(Directory.GetFiles(Mailbox & "/Inbox"))
+		Assert.Equal(2, Directory.GetFiles(Mailbox & "/Done").Length)
 	End Sub
 
 	<Fact>
