@@ -200,7 +200,7 @@ Public Class Graph
 						' "scan.pdf" gives "PDF", "image.tiff" gives "TIF". With no dot, InStrRev
 						' returns 0, so the first three characters of the name are used: "README"
 						' gives "REA".
-						If Globals.eMailattachmentFile.Contains(UCase(Mid(CurrentAttachment.Name, InStrRev(CurrentAttachment.Name, ".") + 1, 3))) Then 'Check if file ext matches
+						If TypeOf CurrentAttachment Is FileAttachment AndAlso Globals.eMailattachmentFile.Contains(UCase(Mid(CurrentAttachment.Name, InStrRev(CurrentAttachment.Name, ".") + 1, 3))) Then 'Check if file ext matches
 							SharedSubs.WriteToLogFile("Try downloading file: " & CurrentAttachment.Name)
 							Dim FullAttachmentFileName As String
 							If Globals.DownloadOption = "Attachments only" Then
@@ -212,8 +212,6 @@ Public Class Graph
 
 							Globals.SuccessMail = "1"
 							SharedSubs.WriteToLogFile("Save correct attachment file to " & FullAttachmentFileName)
-							' Only FileAttachment carries ContentBytes. Any other attachment type
-							' fails this cast, and the outer handler then ends the whole run.
 							System.IO.File.WriteAllBytes(FullAttachmentFileName, DirectCast(CurrentAttachment, Microsoft.Graph.FileAttachment).ContentBytes) ' Download Attachment
 							If Globals.DownloadOption <> "Attachments only" Then
 								If UCase(FullAttachmentFileName).Contains(".TIF") Then
@@ -227,7 +225,7 @@ Public Class Graph
 							SharedSubs.WriteToLogFile("Add files to list of OK attachments")
 							attacmentFiles.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusOK))
 						Else 'Dump wrong file types
-							If Globals.SaveUnknownAttachment = "1" Then
+							If Globals.SaveUnknownAttachment = "1" AndAlso TypeOf CurrentAttachment Is FileAttachment Then
 								SharedSubs.WriteToLogFile("Save wrong filetype to " & Globals.SaveUnknownAttachmentPath & Globals.emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(CurrentAttachment.Name))
 								My.Computer.FileSystem.CreateDirectory(Globals.SaveUnknownAttachmentPath & Globals.emailProfileName)
 								System.IO.File.WriteAllBytes(Globals.SaveUnknownAttachmentPath & Globals.emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(CurrentAttachment.Name), DirectCast(CurrentAttachment, Microsoft.Graph.FileAttachment).ContentBytes) ' Download Attachment

@@ -25,6 +25,7 @@ Namespace Microsoft.Graph
 	Public Class ItemBody : Public Content As String : End Class
 	Public Class Attachment : Public Name As String : End Class
 	Public Class FileAttachment : Inherits Attachment : Public ContentBytes As Byte() : End Class
+	Public Class ItemAttachment : Inherits Attachment : End Class
 	Public Class Message
 		Public Id, Subject As String, IsRead As Boolean?, From As Recipient, SentDateTime As DateTimeOffset?
 		Public ToRecipients As List(Of Recipient), Body As ItemBody
@@ -129,6 +130,7 @@ Namespace Microsoft.Graph
 					attachment.Content.DecodeTo(bytes)
 					attachments.Add(New FileAttachment With {.Name = attachment.FileName, .ContentBytes = bytes.ToArray()})
 				Next
+				attachments.AddRange(mail.Attachments.OfType(Of MessagePart)().Select(Function(m) New ItemAttachment With {.Name = m.ContentDisposition.FileName}))
 				Return attachments
 			End If
 			mail.Headers("Status") = If(update.IsRead, "RO", "O")

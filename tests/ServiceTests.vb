@@ -36,8 +36,8 @@ Public Class ServiceTests
 
 	<Fact>
 	Public Sub CheckSavesAttachmentsAndBackupsAndMovesUnreadMail()
-		Settings("eMailfilter=Unseen", "BackUpeMailOnDisk=1", "SaveUnknownAttachment=1")
-		AddMail("first", False, "my file (1).pdf", "tool.exe")
+		Settings("eMailfilter=Unseen", "BackUpeMailOnDisk=1", "SaveUnknownAttachment=1", "eMailattachmentFile=PDF;TIF;EML")
+		AddMail("first", False, "my file (1).pdf", "tool.exe", "fwd.eml")
 		AddMail("second", True, "old.pdf")
 		AddMail("third", False, "report [final].pdf")
 		ImportService.CheckMail()
@@ -107,7 +107,7 @@ Public Class ServiceTests
 		Dim body As New BodyBuilder With {.TextBody = "Please import " & subject}
 		For Each name In attachments
 			body.Attachments.Add(name, If(name = "scan.tif", File.ReadAllBytes("../../../scan.tif"),
-				Encoding.ASCII.GetBytes(If(name.EndsWith(".pdf"), OnePagePdf, name))))
+				Encoding.ASCII.GetBytes(If(name.EndsWith(".pdf"), OnePagePdf, "Subject: " & name))))
 		Next
 		Dim mail As New MimeMessage({MailboxAddress.Parse("sender@example.com")}, {MailboxAddress.Parse("shared@contoso.com")}, subject, body.ToMessageBody())
 		If read Then mail.Headers.Add("Status", "RO")
