@@ -121,7 +121,6 @@ Public Class Graph
 			If InboxFolderID Is Nothing Then
 				SharedSubs.WriteToLogFile("Could not get FolderID, skip importing")
 			Else
-				Dim attachmentFiles = New ArrayList()
 				SharedSubs.WriteToLogFile("Get all email from " & Globals.SharedMailboxEmail)
 				messagesPage = Await Globals.GraphServiceClient.Users(id:=Globals.SharedMailboxEmail).MailFolders(id:=InboxFolderID).Messages.Request().GetAsync()
 
@@ -165,6 +164,7 @@ Public Class Graph
 					SharedSubs.WriteToLogFile("Try to get bodytext")
 					Globals.OutgoingSMTPbody = CurrentMessage.Body.Content
 
+					Dim attachmentFiles = New ArrayList()
 					Dim attacmentFiles = New AttachmentFiles()
 
 					attacmentFiles.FileNameHeader = "File Names"

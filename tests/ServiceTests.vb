@@ -75,10 +75,10 @@ Public Class ServiceTests
 	<InlineData("last", 4)>
 	Public Sub CheckMergesMailAndAttachmentsIntoOnePdf(position As String, mailPage As Integer)
 		Settings("DownloadOption=email and attachments in one file (email " & position & " page)")
+		AddMail("a", False, "a.pdf")
 		AddMail("merged", False, "scan.tif", "attached.pdf")
 		ImportService.CheckMail()
-		Dim reader As New PdfReader(Directory.GetFiles(Output & "import", "*.pdf").Single())
-		Assert.Equal(4, reader.NumberOfPages)
+		Dim reader = Directory.GetFiles(Output & "import", "*.pdf").Select(Function(f) New PdfReader(f)).Single(Function(r) r.NumberOfPages = 4)
 		Assert.Contains("(Please import merged)", Encoding.ASCII.GetString(reader.GetPageContent(mailPage)))
 		Assert.Empty(Directory.GetFiles(Output & "import/TMP"))
 	End Sub
