@@ -179,9 +179,10 @@ Public Class Graph
 							' A date prefix plus a GUID keeps backup names unique and sortable.
 							Dim inboundeMail As String = String.Format(Globals.BackUpeMailPath & Globals.emailProfileName & "\" & Format(Date.Now, "yyyyMMdd_") & UniqueGUID.myGUID() & ".eml")
 							'user/shared/message/eMailID/content
-							Dim graphStream As Stream = Await Globals.GraphServiceClient.Users(id:=Globals.SharedMailboxEmail).Messages(id:=CurrentMessage.Id).Content.Request.GetAsync()
-							Using graphFileStream As New FileStream(inboundeMail, FileMode.Create)
-								graphStream.CopyTo(graphFileStream)
+							Using graphStream As Stream = Await Globals.GraphServiceClient.Users(id:=Globals.SharedMailboxEmail).Messages(id:=CurrentMessage.Id).Content.Request.GetAsync()
+								Using graphFileStream As New FileStream(inboundeMail, FileMode.Create)
+									graphStream.CopyTo(graphFileStream)
+								End Using
 							End Using
 							SharedSubs.WriteToLogFile("Backup email to disk")
 						Catch ex As System.Exception
