@@ -248,7 +248,6 @@ Public Class Graph
 						TMPmove_merge.MoveMerge(Globals.DownloadOption, attachmentFiles.ToArray(GetType(String)))
 					End If
 
-MarkAsRead:
 					'Mark email as read
 					Dim updateMessage As Message = New Message()
 					updateMessage.IsRead = True
