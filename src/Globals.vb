@@ -12,7 +12,7 @@ Public Module Globals
 	Public GraphServiceClient As Microsoft.Graph.GraphServiceClient
 	Public InboxFolderID, emailMoveToFolderID, MailUID, SuccessMail As String
 	Public OutgoingSMTPsubject, OutgoingSMTPtoAddress, OutgoingSMTPsentdate, OutgoingSMTPbody, MailtoAddress As String
-	Public AttacmentFileCount As Integer
+	Public AttachmentFileCount As Integer
 
 	Public Sub ReadSettings()
 		For Each name In {"eMailServer", "eMailUsername", "eMailPassword", "SharedMailboxEmail", "emailProfileName", "eMailfilter", "eMailattachmentFile", "DownloadOption",

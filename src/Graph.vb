@@ -165,10 +165,10 @@ Public Class Graph
 					Globals.OutgoingSMTPbody = CurrentMessage.Body.Content
 
 					Dim attachmentFiles = New ArrayList()
-					Dim attacmentFiles = New AttachmentFiles()
+					Dim attachmentStatus = New AttachmentFiles()
 
-					attacmentFiles.FileNameHeader = "File Names"
-					attacmentFiles.FileStatusHeader = "Status"
+					attachmentStatus.FileNameHeader = "File Names"
+					attachmentStatus.FileStatusHeader = "Status"
 
 					If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
 						Try
@@ -195,7 +195,7 @@ Public Class Graph
 
 					' Counts every attachment, including ones rejected by the extension check. The
 					' auto-reply choice below depends on this count.
-					Globals.AttacmentFileCount = attachmentsPage.Count
+					Globals.AttachmentFileCount = attachmentsPage.Count
 					For Each CurrentAttachment As Microsoft.Graph.Attachment In attachmentsPage
 						' Takes up to three characters after the last dot and upper-cases them:
 						' "scan.pdf" gives "PDF", "image.tiff" gives "TIF". With no dot, InStrRev
@@ -224,7 +224,7 @@ Public Class Graph
 							End If
 							SharedSubs.CreateMailIndexFile(FullAttachmentFileName)
 							SharedSubs.WriteToLogFile("Add files to list of OK attachments")
-							attacmentFiles.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusOK))
+							attachmentStatus.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusOK))
 						Else 'Dump wrong file types
 							If Globals.SaveUnknownAttachment = "1" AndAlso TypeOf CurrentAttachment Is FileAttachment Then
 								SharedSubs.WriteToLogFile("Save wrong filetype to " & Globals.SaveUnknownAttachmentPath & Globals.emailProfileName & "\" & UniqueGUID.myGUID() & RemoveUnwantedChar(CurrentAttachment.Name))
@@ -233,7 +233,7 @@ Public Class Graph
 							End If
 
 							SharedSubs.WriteToLogFile("Try add " & CurrentAttachment.Name & " to NG attachments")
-							attacmentFiles.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusNG))
+							attachmentStatus.Items.Add(New AttachmentItem(CurrentAttachment.Name, Globals.AttachmentFileStatusNG))
 						End If
 					Next
 
@@ -275,8 +275,8 @@ Public Class Graph
 
 						' The template reply is used only when the message had more than one
 						' attachment.
-						If Globals.AttacmentFileCount > 1 Then
-							SharedSubs.SendAutoReplyTemplate(attacmentFiles)
+						If Globals.AttachmentFileCount > 1 Then
+							SharedSubs.SendAutoReplyTemplate(attachmentStatus)
 						Else
 							SharedSubs.SendAutoReply()
 						End If
