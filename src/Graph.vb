@@ -10,8 +10,7 @@ Public Class Graph
 		'Microsoft Graph Authentication
 		SharedSubs.WriteToLogFile("Try build Graph Builder")
 
-		Dim eMailServer = Globals.eMailServer
-		Dim authorityURL As String = String.Format(Globals.GraphAuthorityFormat, eMailServer)
+		Dim authorityURL As String = String.Format(Globals.GraphAuthorityFormat, Globals.eMailServer)
 
 		'scope: "https://graph.microsoft.com/.default", grant_type: "client_credentials", client_id: Client
 		Dim authBuilder As IConfidentialClientApplication =
@@ -35,8 +34,7 @@ Public Class Graph
 														 requestMessage.Headers.Authorization = New AuthenticationHeaderValue("Bearer", result.AccessToken)
 													 End Function, AuthenticateRequestAsyncDelegate)
 
-		Dim graphServiceClient = New GraphServiceClient("https://graph.microsoft.com/V1.0/", New DelegateAuthenticationProvider(authenticateRequestAsyncDelegate), Nothing)
-		Return graphServiceClient
+		Return New GraphServiceClient("https://graph.microsoft.com/V1.0/", New DelegateAuthenticationProvider(authenticateRequestAsyncDelegate), Nothing)
 	End Function
 
 	Public Shared Function AcquireToken3()
