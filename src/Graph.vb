@@ -168,7 +168,7 @@ Public Class Graph
 					attachmentStatus.FileNameHeader = "File Names"
 					attachmentStatus.FileStatusHeader = "Status"
 
-					If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Wow6432Node\Auto Import - Folder\Configuration", "BackUpeMailOnDisk", Nothing) = "1" Then
+					If My.Computer.Registry.GetValue(Globals.SettingsKey, "BackUpeMailOnDisk", Nothing) = "1" Then
 						Try
 							SharedSubs.WriteToLogFile("Try to save EML file on disk")
 							'Create dir
